@@ -52,8 +52,7 @@ Lab_GetNextString:
             GoTo disconMe
 
         ElseIf capString = "ETX" Then
-            ' The nested Asc/Chr calls leave the code unchanged, so ASCII ETX (3) is what is sent.
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             GoTo disconMe
         End If
 
@@ -80,7 +79,7 @@ Lab_GetNextString:
             If summary.invalid_reason = "Internal ID outside valid range" Or summary.invalid_reason = "# readings outside valid range" Or
                     summary.invalid_reason = "Constant outside valid range" Or summary.invalid_reason = "Multiplier outside valid range" Then
 
-                sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(6)))))))))
+                sendByte(6)
 
             Else
                 ' The count is only reset after the third try, not by good summaries, so failures
@@ -89,10 +88,10 @@ Lab_GetNextString:
 
                 'try 3 times to correct this error before assuming end of list
                 If session_repeat_count < 3 Then
-                    sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(21)))))))))
+                    sendByte(21)
                 Else
                     session_repeat_count = 0
-                    sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(6)))))))))
+                    sendByte(6)
                 End If
             End If
 
@@ -110,16 +109,16 @@ Lab_GetNextString:
         End If
 
         If summary.session = session Then 'TO PREVENT PINGPONG EFFECT
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             GoTo disconMe
         End If
 
 Lab_SendACK:
         If summary.etx_found = True Then
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             GoTo disconMe
         Else
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(6)))))))))
+            sendByte(6)
             GoTo Lab_GetNextString
         End If
 
@@ -181,7 +180,7 @@ Lab_GetNextString:
             GoTo disconMe
 
         ElseIf capString = "ETX" Then
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             GoTo disconMe
         End If
 
@@ -217,11 +216,11 @@ Lab_GetNextString:
         'WE MUST END ALL COMMUNICATIONS IMMEDIATELY
 
         If rec.etx_found = True Or recCount >= numRecs Then
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             GoTo disconMe
         Else
             ' Every record is ACKed here, unlike the bulk overloads, which ACK every 20.
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(6)))))))))
+            sendByte(6)
             GoTo Lab_GetNextString
         End If
 
@@ -289,7 +288,7 @@ disconMe:
 
         End If
 
-        Dim sentOK As Boolean = sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(14)))))))))
+        Dim sentOK As Boolean = sendByte(14)
         If sentOK = False Then GoTo disconMe
 
         delay(100)
@@ -315,7 +314,7 @@ Lab_GetNextString:
             GoTo disconMe
 
         ElseIf capString = "ETX" Then
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             GoTo disconMe
         End If
 
@@ -421,7 +420,7 @@ tagSkip:
         If rec.etx_found = True Or recCount >= 65536 Or dateFinished = True Then
             ' The pause and buffer clear drop bytes that arrive after the ETX, before the port
             ' closes.
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             delay(100)
             clearRxBuffer()
             GoTo disconMe
@@ -429,7 +428,7 @@ tagSkip:
 
         If ack_count >= max_interval Then
             max_interval = 20
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(6)))))))))
+            sendByte(6)
             ack_count = 0
         End If
 
@@ -481,7 +480,7 @@ disconMe:
 
         If numRecs = -1 Then numRecs = 65536
 
-        Dim sentOK As Boolean = sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(14)))))))))
+        Dim sentOK As Boolean = sendByte(14)
         If sentOK = False Then GoTo disconMe
 
         delay(100)
@@ -504,7 +503,7 @@ Lab_GetNextString:
             GoTo disconMe
 
         ElseIf capString = "ETX" Then
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             GoTo disconMe
         End If
 
@@ -555,7 +554,7 @@ Lab_GetNextString:
         'WE MUST END ALL COMMUNICATIONS IMMEDIATELY
 
         If rec.etx_found = True Or recCount >= numRecs Then
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(3)))))))))
+            sendByte(3)
             delay(100)
             clearRxBuffer()
             GoTo disconMe
@@ -563,7 +562,7 @@ Lab_GetNextString:
 
         If ack_count >= max_interval Then
             max_interval = 20
-            sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(6)))))))))
+            sendByte(6)
             ack_count = 0
         End If
 
@@ -726,13 +725,13 @@ Lab_RxComplete:
         If goodParse = False Then Return "ERROR - CANNOT CONNECT TO PORT"
 
         'FLUSH IN CASE OF PREV REPEAT OR OTHER SESSION
-        sendByte(Asc(Chr(Asc(Chr(Asc(Chr(3))))))) 'determines whether repeater in use
+        sendByte(3) 'determines whether repeater in use
 
-        sendByte(Asc(Chr(Asc(Chr(Asc(Chr(3))))))) 'used to flush repeater if in use
+        sendByte(3) 'used to flush repeater if in use
 
         delay(1500)
 
-        goodParse = sendByte(Asc(Chr(Asc(Chr(Asc(Chr(Asc(Chr(31)))))))))
+        goodParse = sendByte(31)
 
         If goodParse = False Then Return "ERROR - PROBLEM SENDING CHARS"
 
